@@ -1,0 +1,3 @@
+Public Class MyForm
+
+End Class

@@ -1,0 +1,64 @@
+Imports System.Runtime.InteropServices
+
+Module modInifile
+
+    Private Declare Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringA" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Integer, ByVal inifilename As String) As Integer
+    Private Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
+
+    Public Function GetIniFileData(ByRef fnam As String, ByRef key As String, ByRef nam As String) As String
+
+        Dim J As String, I As String, H As String, G As String
+
+        Dim F As Integer
+
+        ' return the value of the key in the ini file
+
+        Dim strRet As String, lngCh As Integer, lngLength As Integer
+
+        ' The buffer of 1024 nulls caps the value length; longer values come back cut off.
+        strRet = New String(vbNullChar, 1024)
+
+        lngLength = Len(strRet)
+
+        I = key
+
+        J = nam
+
+        H = fnam
+
+        G = ""
+
+        F = GetPrivateProfileString(I, J, G, strRet, lngLength, H)
+
+        ' The first null ends the value; a null at position 1 means the setting is missing or
+        ' empty, since the default passed is "".
+        lngCh = InStr(1, strRet, vbNullChar)
+
+        Select Case lngCh
+
+            Case 0
+
+                Return strRet
+
+            Case 1
+
+                Return ""
+
+            Case Else
+
+                Return Left$(strRet, lngCh - 1)
+
+        End Select
+
+    End Function
+
+
+    ''' <summary>
+    ''' key is the section, subkey the setting name and nam the value; the result is nonzero on
+    ''' success.
+    ''' </summary>
+    Public Function SetIniFileData(ByRef fnam As String, ByRef key As String, ByRef subkey As String, ByRef nam As String) As Integer
+        Return WritePrivateProfileString(key, subkey, nam, fnam)
+    End Function
+
+End Module

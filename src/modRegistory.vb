@@ -1,0 +1,31 @@
+Imports Microsoft.Win32
+Imports System
+
+Module modRegistory
+
+    Public Function setRegistoryStr(ByVal vKey As String, ByVal vValue As String) As Boolean
+        Dim rs As Boolean = True
+        Try
+            ' vKey must start with a root hive name; the value is always stored under the name
+            ' "string".
+            Registry.SetValue(vKey, "string", vValue)
+        Catch ex As Exception
+            rs = False
+        End Try
+        Return rs
+    End Function
+
+
+    Public Function getRegistoryStr(ByVal vKey As String) As String
+        Try
+
+            ' The last path segment is the value name, e.g. HKEY_CURRENT_USER\Software\App\Name
+            ' reads "Name" from ...\App.
+            Return DirectCast(Registry.GetValue(System.IO.Path.GetDirectoryName(vKey), System.IO.Path.GetFileName(vKey), ""), String)
+
+        Catch ex As Exception
+            Return ""
+        End Try
+    End Function
+
+End Module
