@@ -152,4 +152,7 @@ Partial Class frmUpdater
     Friend WithEvents btnDetail As System.Windows.Forms.Button
     Friend WithEvents lblDetail As System.Windows.Forms.Label
     Friend WithEvents pgProcess As System.Windows.Forms.ProgressBar
+    Public WithEvents txtLog As System.Windows.Forms.TextBox
+    Public WithEvents txtFunction As System.Windows.Forms.TextBox
+    Public WithEvents txtFilename As System.Windows.Forms.TextBox
 End Class

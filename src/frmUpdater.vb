@@ -1,10 +1,10 @@
 Public Class frmUpdater
 
-    Private Sub btnCancel_Click(sender As Object, e As EventArgs) Handles btnCancel.Click
-
-        ' Only sets the shared flag; nothing here stops the work.
+    Private Sub btnCancel_Click(sender As System.Object, e As System.EventArgs) Handles btnCancel.Click
         gProcessCancel = True
-
+        If btnCancel.Text = "終了する" Then
+            btnCancel.Enabled = False
+        End If
     End Sub
 
 

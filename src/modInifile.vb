@@ -53,6 +53,15 @@ Module modInifile
     End Function
 
 
+    Public Function WriteIniFileData(ByRef vFilePath As String, _
+                                     ByRef vAppName As String, _
+                                     ByRef vKeyName As String, _
+                                     ByRef vWriteStr As String) As Integer
+
+        WriteIniFileData = WritePrivateProfileString(vAppName, vKeyName, vWriteStr, vFilePath)
+
+    End Function
+
     ''' <summary>
     ''' key is the section, subkey the setting name and nam the value; the result is nonzero on
     ''' success.
