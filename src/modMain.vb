@@ -351,7 +351,7 @@ Process_End:
                     arrayDst(UBound(arrayDst)).DstLocalPath = arrayDst(UBound(arrayDst)).DstPath
                     With arrayDst(UBound(arrayDst))
                         .DstLocalPath = Replace(.DstLocalPath, "[SystemFolder]", System.Environment.GetFolderPath(Environment.SpecialFolder.System))
-                        .DstLocalPath = Replace(.DstLocalPath, "[WindowsFolder]", System.IO.Path.GetDirectoryName(System.Environment.GetFolderPath(Environment.SpecialFolder.System)))
+                        .DstLocalPath = Replace(.DstLocalPath, "[WindowsFolder]", System.Environment.GetFolderPath(Environment.SpecialFolder.Windows))
                         .DstLocalPath = Replace(.DstLocalPath, "[ProgramFilesFolder]", System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles))
                         .DstLocalPath = Replace(.DstLocalPath, "[ApplicationData]", System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData))
                         .DstLocalPath = Replace(.DstLocalPath, "[LocalApplicationData]", System.Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData))
@@ -938,7 +938,7 @@ Cancel_Exit:
                         arrayDstListDiff(UBound(arrayDstListDiff)).DstLocalPath = arrayDstListDiff(UBound(arrayDstListDiff)).DstPath
                         With arrayDstListDiff(UBound(arrayDstListDiff))
                             .DstLocalPath = Replace(.DstLocalPath, "[SystemFolder]", System.Environment.GetFolderPath(Environment.SpecialFolder.System))
-                            .DstLocalPath = Replace(.DstLocalPath, "[WindowsFolder]", System.IO.Path.GetDirectoryName(System.Environment.GetFolderPath(Environment.SpecialFolder.System)))
+                            .DstLocalPath = Replace(.DstLocalPath, "[WindowsFolder]", System.Environment.GetFolderPath(Environment.SpecialFolder.Windows))
                             .DstLocalPath = Replace(.DstLocalPath, "[ProgramFilesFolder]", System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles))
                             .DstLocalPath = Replace(.DstLocalPath, "[ApplicationData]", System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData))
                             .DstLocalPath = Replace(.DstLocalPath, "[LocalApplicationData]", System.Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData))
@@ -1791,7 +1791,7 @@ Cancel_Exit:
 
         frmUpdater.pgByte.Maximum = FileSize
         frmUpdater.pgByte.Value = 0
-        For iLoopCount = 0 To FileSize Step nSplitLimit
+        For iLoopCount = 0 To FileSize - 1 Step nSplitLimit
             CalcSize = nSplitLimit
             If FileSize - iLoopCount < nSplitLimit Then
                 CalcSize = FileSize - iLoopCount

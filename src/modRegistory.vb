@@ -21,7 +21,8 @@ Module modRegistory
 
             ' The last path segment is the value name, e.g. HKEY_CURRENT_USER\Software\App\Name
             ' reads "Name" from ...\App.
-            Return DirectCast(Registry.GetValue(System.IO.Path.GetDirectoryName(vKey), System.IO.Path.GetFileName(vKey), ""), String)
+            Dim i As Integer = InStrRev(vKey, "\")
+            Return DirectCast(Registry.GetValue(Left(vKey, i - 1), Mid(vKey, i + 1), ""), String)
 
         Catch ex As Exception
             Return ""

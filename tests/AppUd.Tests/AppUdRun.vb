@@ -9,7 +9,8 @@ Imports Xunit
 
 ''' <summary>
 ''' Runs the built AppUd.exe under mono from a folder of its own, as its users start it, with HOME
-''' in a test folder, and reads what it shows through xdotool and xclip on the X display.
+''' in a test folder, and reads what it shows through xdotool and xclip on the X display. The
+''' update service stand-in serves the test's data folder on port 80.
 ''' </summary>
 Public Class AppUdRun
     Implements IDisposable
@@ -18,7 +19,11 @@ Public Class AppUdRun
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "appud-test-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly AppDir As String = Path.Combine(Root, "app")
     Public ReadOnly HomeDir As String = Path.Combine(Root, "home")
+    Public ReadOnly DataDir As String = Path.Combine(Root, "data")
     Public Proc As Process
+    Private Service As Process
+    Private ReadOnly Errors As New StringBuilder()
+    Private ReadOnly ServiceLines As New List(Of String)
 
     Shared Sub New()
         Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
@@ -26,7 +31,7 @@ Public Class AppUdRun
 
     Public Sub New()
         Directory.CreateDirectory(HomeDir)
-        CopyDir(Path.Combine(RepoDir, "src", "bin", GetType(AppUdRun).Assembly.GetCustomAttribute(Of AssemblyConfigurationAttribute)().Configuration, "net48"), AppDir)
+        CopyDir(Built("src"), AppDir)
         File.Delete(Path.Combine(AppDir, "YtLog.txt"))
         For Each name In {"AppUdIni.xml", "AppUdEnc.bin"}
             File.Copy(Path.Combine(RepoDir, "src", name), Path.Combine(AppDir, name), True)
@@ -38,6 +43,11 @@ Public Class AppUdRun
             dir = Path.GetDirectoryName(dir)
         Loop
         Return dir
+    End Function
+
+    ''' <summary>The output folder of a project of the repository, built as this test project is.</summary>
+    Public Shared Function Built(projectDir As String) As String
+        Return Path.Combine(RepoDir, projectDir, "bin", GetType(AppUdRun).Assembly.GetCustomAttribute(Of AssemblyConfigurationAttribute)().Configuration, "net48")
     End Function
 
     Public Shared Sub CopyDir(src As String, dst As String)
@@ -74,8 +84,47 @@ Public Class AppUdRun
         Return If(File.Exists(p), File.ReadAllText(p, Encoding.GetEncoding(932)), "")
     End Function
 
+    ''' <summary>Writes a file under the update service's data folder, with its time.</summary>
+    Public Function Deliver(name As String, content As Byte(), Optional time As String = "2026/12/01 08:00:00") As String
+        Dim p = Path.Combine(DataDir, name)
+        Directory.CreateDirectory(Path.GetDirectoryName(p))
+        File.WriteAllBytes(p, content)
+        File.SetLastWriteTime(p, DateTime.Parse(time))
+        Return p
+    End Function
+
+    Public Function Deliver(name As String, content As String, Optional time As String = "2026/12/01 08:00:00") As String
+        Return Deliver(name, Encoding.UTF8.GetBytes(content), time)
+    End Function
+
+    ''' <summary>Starts the update service stand-in on port 80 with the data folder.</summary>
+    Public Sub StartService()
+        Dim psi As New ProcessStartInfo("mono") With {.RedirectStandardOutput = True}
+        psi.ArgumentList.Add(Path.Combine(Built(Path.Combine("stubs", "WebUpdater")), "WebUpdater.exe"))
+        psi.ArgumentList.Add(DataDir)
+        Service = Process.Start(psi)
+        AddHandler Service.OutputDataReceived, Sub(s, e)
+                                                   SyncLock ServiceLines
+                                                       If e.Data IsNot Nothing Then ServiceLines.Add(e.Data)
+                                                   End SyncLock
+                                               End Sub
+        Service.BeginOutputReadLine()
+        Dim limit = DateTime.Now.AddSeconds(30)
+        Do Until Requests().StartsWith("listening")
+            Assert.True(DateTime.Now < limit, "the update service did not start")
+            Thread.Sleep(100)
+        Loop
+    End Sub
+
+    ''' <summary>What the update service was asked, a line a request.</summary>
+    Public Function Requests() As String
+        SyncLock ServiceLines
+            Return String.Join(vbLf, ServiceLines)
+        End SyncLock
+    End Function
+
     Public Sub Start(ParamArray args As String())
-        Dim psi As New ProcessStartInfo("mono") With {.WorkingDirectory = AppDir}
+        Dim psi As New ProcessStartInfo("mono") With {.WorkingDirectory = AppDir, .RedirectStandardError = True}
         psi.ArgumentList.Add(Path.Combine(AppDir, "AppUd.exe"))
         For Each a In args
             psi.ArgumentList.Add(a)
@@ -83,6 +132,8 @@ Public Class AppUdRun
         psi.Environment("HOME") = HomeDir
         psi.Environment("MONO_IOMAP") = "all"
         Proc = Process.Start(psi)
+        AddHandler Proc.ErrorDataReceived, Sub(s, e) Errors.AppendLine(e.Data)
+        Proc.BeginErrorReadLine()
     End Sub
 
     Public Shared Function Tool(file As String, ParamArray args As String()) As String
@@ -104,7 +155,7 @@ Public Class AppUdRun
             For Each id In Tool("xdotool", "search", "--name", ".").Split(ControlChars.Lf, StringSplitOptions.RemoveEmptyEntries)
                 If Tool("xdotool", "getwindowname", id).TrimEnd(ControlChars.Lf) = name Then Return id
             Next
-            Assert.True(DateTime.Now < limit, "no window named " & name & vbLf & Log())
+            Assert.True(DateTime.Now < limit, "no window named " & name & vbLf & Log() & Errors.ToString())
             Thread.Sleep(300)
         Loop
     End Function
@@ -125,11 +176,13 @@ Public Class AppUdRun
     End Sub
 
     Public Sub WaitExit(Optional seconds As Integer = 60)
-        Assert.True(Proc.WaitForExit(seconds * 1000), "AppUd did not end" & vbLf & Log())
+        Assert.True(Proc.WaitForExit(seconds * 1000), "AppUd did not end" & vbLf & Log() & Errors.ToString())
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If Proc IsNot Nothing AndAlso Not Proc.HasExited Then Proc.Kill(True)
+        For Each p In {Proc, Service}
+            If p IsNot Nothing AndAlso Not p.HasExited Then p.Kill(True) : p.WaitForExit()
+        Next
         Directory.Delete(Root, True)
     End Sub
 End Class
