@@ -773,7 +773,12 @@ Process_End:
         If chkUrlLink = True Then
             returnFlg = True
             AddLogText("最新バージョンでURLリンクがあるのでブラウザを起動します")
-            Process.Start(UrlLink)
+            Try
+                Process.Start(UrlLink)
+            Catch ex As System.ComponentModel.Win32Exception
+                ' Mono's shell execute does not reach xdg-open; hand the url to it directly
+                Process.Start("xdg-open", UrlLink)
+            End Try
         End If
 Exit_End:
         AddLogText("------------------------------------------------------------", False)
@@ -1363,7 +1368,12 @@ Process_End:
         If chkUrlLink = True Then
             returnFlg = True
             AddLogText("最新バージョンでURLリンクがあるのでブラウザを起動します")
-            Process.Start(UrlLink)
+            Try
+                Process.Start(UrlLink)
+            Catch ex As System.ComponentModel.Win32Exception
+                ' Mono's shell execute does not reach xdg-open; hand the url to it directly
+                Process.Start("xdg-open", UrlLink)
+            End Try
         End If
 Exit_End:
         AddLogText("------------------------------------------------------------", False)

@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Reflection
 Imports System.Text
+Imports System.Text.RegularExpressions
 Imports System.Threading
 Imports System.Xml
 Imports Xunit
@@ -20,6 +21,8 @@ Public Class AppUdRun
     Public ReadOnly AppDir As String = Path.Combine(Root, "app")
     Public ReadOnly HomeDir As String = Path.Combine(Root, "home")
     Public ReadOnly DataDir As String = Path.Combine(Root, "data")
+    ''' <summary>Comes first on AppUd's PATH, for programs that a test puts in place.</summary>
+    Public ReadOnly BinDir As String = Path.Combine(Root, "bin")
     Public Proc As Process
     Private Service As Process
     Private ReadOnly Errors As New StringBuilder()
@@ -31,6 +34,7 @@ Public Class AppUdRun
 
     Public Sub New()
         Directory.CreateDirectory(HomeDir)
+        Directory.CreateDirectory(BinDir)
         CopyDir(Built("src"), AppDir)
         File.Delete(Path.Combine(AppDir, "YtLog.txt"))
         For Each name In {"AppUdIni.xml", "AppUdEnc.bin"}
@@ -97,6 +101,11 @@ Public Class AppUdRun
         Return Deliver(name, Encoding.UTF8.GetBytes(content), time)
     End Function
 
+    Public Shared Sub WriteScript(p As String, body As String)
+        File.WriteAllText(p, "#!/bin/sh" & vbLf & body & vbLf)
+        File.SetUnixFileMode(p, CType(&O755, UnixFileMode))
+    End Sub
+
     ''' <summary>Starts the update service stand-in on port 80 with the data folder.</summary>
     Public Sub StartService()
         Dim psi As New ProcessStartInfo("mono") With {.RedirectStandardOutput = True}
@@ -131,6 +140,7 @@ Public Class AppUdRun
         Next
         psi.Environment("HOME") = HomeDir
         psi.Environment("MONO_IOMAP") = "all"
+        psi.Environment("PATH") = BinDir & ":" & Environment.GetEnvironmentVariable("PATH")
         Proc = Process.Start(psi)
         AddHandler Proc.ErrorDataReceived, Sub(s, e) Errors.AppendLine(e.Data)
         Proc.BeginErrorReadLine()
@@ -148,13 +158,17 @@ Public Class AppUdRun
         End Using
     End Function
 
-    ''' <summary>The X window whose name is the given text, once one shows within the time.</summary>
+    ''' <summary>The X window (id, width and height) whose name is the given text, from one listing.</summary>
+    Public Shared Function FindWindow(name As String) As Match
+        Return Regex.Match(Tool("xwininfo", "-root", "-tree"), "(0x[0-9a-f]+) """ & Regex.Escape(name) & """: \(.*\)\s+(\d+)x(\d+)")
+    End Function
+
+    ''' <summary>The id of the X window whose name is the given text, once one shows within the time.</summary>
     Public Function WaitWindow(name As String, Optional seconds As Integer = 60) As String
         Dim limit = DateTime.Now.AddSeconds(seconds)
         Do
-            For Each id In Tool("xdotool", "search", "--name", ".").Split(ControlChars.Lf, StringSplitOptions.RemoveEmptyEntries)
-                If Tool("xdotool", "getwindowname", id).TrimEnd(ControlChars.Lf) = name Then Return id
-            Next
+            Dim found = FindWindow(name)
+            If found.Success Then Return found.Groups(1).Value
             Assert.True(DateTime.Now < limit, "no window named " & name & vbLf & Log() & Errors.ToString())
             Thread.Sleep(300)
         Loop

@@ -4,9 +4,9 @@ Imports Xunit
 
 Public Class UpdateTests
 
-    Private Const Released As String = "2026/12/01 09:00:00"
+    Friend Const Released As String = "2026/12/01 09:00:00"
 
-    Private Shared Sub Release(run As AppUdRun, version As String, Optional attributes As String = "", Optional inner As String = "")
+    Friend Shared Sub Release(run As AppUdRun, version As String, Optional attributes As String = "", Optional inner As String = "")
         run.Deliver("SampleApp/" & version & "/Release.xml", "<Release Date=""" & Released & """ " & attributes & ">" &
                     "<Dst No=""1"" PathType=""1"" Path=""[LocalApplicationData]\SampleApp"" />" & inner & "</Release>")
     End Sub
@@ -100,9 +100,7 @@ Public Class UpdateTests
         Using run As New AppUdRun()
             run.SetIni("//InitialSetting/AppStartup", "TRUE")
             Dim started = Path.Combine(run.AppDir, "started.txt")
-            File.WriteAllText(Path.Combine(run.AppDir, "SampleApp.exe"),
-                              "#!/bin/sh" & vbLf & "echo ""$#:$1|$2"" >> """ & started & """" & vbLf)
-            File.SetUnixFileMode(Path.Combine(run.AppDir, "SampleApp.exe"), CType(&O755, UnixFileMode))
+            AppUdRun.WriteScript(Path.Combine(run.AppDir, "SampleApp.exe"), "echo ""$#:$1|$2"" >> """ & started & """")
             Release(run, "1.1.0")
             run.Deliver("SampleApp/1.1.0/1/new.txt", "new")
             run.StartService()
