@@ -191,6 +191,7 @@ Public Class AppUdRun
 
     Public Sub WaitExit(Optional seconds As Integer = 60)
         Assert.True(Proc.WaitForExit(seconds * 1000), "AppUd did not end" & vbLf & Log() & Errors.ToString())
+        Thread.Sleep(500) ' lets the update service's last lines arrive
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
