@@ -773,12 +773,7 @@ Process_End:
         If chkUrlLink = True Then
             returnFlg = True
             AddLogText("最新バージョンでURLリンクがあるのでブラウザを起動します")
-            Try
-                Process.Start(UrlLink)
-            Catch ex As System.ComponentModel.Win32Exception
-                ' Mono's shell execute does not reach xdg-open; hand the url to it directly
-                Process.Start("xdg-open", UrlLink)
-            End Try
+            OpenUrlLink(UrlLink)
         End If
 Exit_End:
         AddLogText("------------------------------------------------------------", False)
@@ -1368,12 +1363,7 @@ Process_End:
         If chkUrlLink = True Then
             returnFlg = True
             AddLogText("最新バージョンでURLリンクがあるのでブラウザを起動します")
-            Try
-                Process.Start(UrlLink)
-            Catch ex As System.ComponentModel.Win32Exception
-                ' Mono's shell execute does not reach xdg-open; hand the url to it directly
-                Process.Start("xdg-open", UrlLink)
-            End Try
+            OpenUrlLink(UrlLink)
         End If
 Exit_End:
         AddLogText("------------------------------------------------------------", False)
@@ -1391,6 +1381,15 @@ Cancel_Exit:
         GoTo Exit_End
 
     End Function
+
+    ' Mono's shell execute does not reach xdg-open; there the url is handed to it directly
+    Private Sub OpenUrlLink(ByVal UrlLink As String)
+        Try
+            Process.Start(UrlLink)
+        Catch ex As System.ComponentModel.Win32Exception
+            Process.Start("xdg-open", UrlLink)
+        End Try
+    End Sub
 
     Private Function getNotExistsTmpFilename(ByVal vChkPath As String) As String
         Dim rstString As String
