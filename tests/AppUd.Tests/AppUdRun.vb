@@ -88,18 +88,32 @@ Public Class AppUdRun
         Return If(File.Exists(p), File.ReadAllText(p, Encoding.GetEncoding(932)), "")
     End Function
 
-    ''' <summary>Writes a file under the update service's data folder, with its time.</summary>
-    Public Function Deliver(name As String, content As Byte(), Optional time As String = "2026/12/01 08:00:00") As String
-        Dim p = Path.Combine(DataDir, name)
+    ''' <summary>Where the sample application's files land: [LocalApplicationData]\SampleApp.</summary>
+    Public ReadOnly Property SampleAppDir As String
+        Get
+            Return Path.Combine(HomeDir, ".local", "share", "SampleApp")
+        End Get
+    End Property
+
+    ''' <summary>Writes a file, with its folders and its time.</summary>
+    Public Shared Sub WriteFile(p As String, content As Byte(), time As String)
         Directory.CreateDirectory(Path.GetDirectoryName(p))
         File.WriteAllBytes(p, content)
         File.SetLastWriteTime(p, DateTime.Parse(time))
-        Return p
-    End Function
+    End Sub
 
-    Public Function Deliver(name As String, content As String, Optional time As String = "2026/12/01 08:00:00") As String
-        Return Deliver(name, Encoding.UTF8.GetBytes(content), time)
-    End Function
+    Public Shared Sub WriteFile(p As String, content As String, time As String)
+        WriteFile(p, Encoding.UTF8.GetBytes(content), time)
+    End Sub
+
+    ''' <summary>Writes a file under the update service's data folder, with its time.</summary>
+    Public Sub Deliver(name As String, content As Byte(), Optional time As String = "2026/12/01 08:00:00")
+        WriteFile(Path.Combine(DataDir, name), content, time)
+    End Sub
+
+    Public Sub Deliver(name As String, content As String, Optional time As String = "2026/12/01 08:00:00")
+        WriteFile(Path.Combine(DataDir, name), content, time)
+    End Sub
 
     Public Shared Sub WriteScript(p As String, body As String)
         File.WriteAllText(p, "#!/bin/sh" & vbLf & body & vbLf)

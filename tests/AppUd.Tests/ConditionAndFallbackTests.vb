@@ -58,7 +58,7 @@ Public Class ConditionAndFallbackTests
             run.Click(run.WaitWindow("終了する"))
             run.WaitExit()
 
-            Assert.Equal("new", File.ReadAllText(Path.Combine(run.HomeDir, ".local", "share", "SampleApp", "new.txt")))
+            Assert.Equal("new", File.ReadAllText(Path.Combine(run.SampleAppDir, "new.txt")))
             Dim log = run.Log()
             Assert.Matches("\(XMLHttp経由\)-*\s+\[[^]]*\] 001 - OK\s+\[[^]]*\] 002 - OK", log)
             Assert.Contains("(Socket経由)", log)

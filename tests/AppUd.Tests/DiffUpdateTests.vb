@@ -20,7 +20,7 @@ Public Class DiffUpdateTests
             run.Click(run.WaitWindow("終了する"))
             run.WaitExit()
 
-            Dim local = Path.Combine(run.HomeDir, ".local", "share", "SampleApp")
+            Dim local = run.SampleAppDir
             Assert.Equal("1.3.0", File.ReadAllText(Path.Combine(local, "a.txt")))
             Assert.Equal("1.1.0", File.ReadAllText(Path.Combine(local, "b.txt")))
             Assert.False(File.Exists(Path.Combine(local, "c.txt")))

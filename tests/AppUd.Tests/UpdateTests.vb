@@ -11,18 +11,12 @@ Public Class UpdateTests
                     "<Dst No=""1"" PathType=""1"" Path=""[LocalApplicationData]\SampleApp"" />" & inner & "</Release>")
     End Sub
 
-    Private Shared Sub WriteFile(p As String, content As String, time As String)
-        Directory.CreateDirectory(Path.GetDirectoryName(p))
-        File.WriteAllText(p, content)
-        File.SetLastWriteTime(p, DateTime.Parse(time))
-    End Sub
-
     <Fact>
     Public Sub FullUpdateInstallsNewerVersionAtItsDestinations()
         Using run As New AppUdRun()
-            Dim local = Path.Combine(run.HomeDir, ".local", "share", "SampleApp")
+            Dim local = run.SampleAppDir
             Dim install = Path.Combine(run.Root, "install")
-            WriteFile(Path.Combine(run.HomeDir, ".mono", "registry", "CurrentUser", "software", "sampleapp", "values.xml"),
+            AppUdRun.WriteFile(Path.Combine(run.HomeDir, ".mono", "registry", "CurrentUser", "software", "sampleapp", "values.xml"),
                       "<values><value name=""InstallDir"" type=""string"">" & install & "</value></values>", "2025/01/01 00:00:00")
             Release(run, "1.1.0", "", "<Dst No=""2"" PathType=""0"" Path=""HKEY_CURRENT_USER\Software\SampleApp\InstallDir"" />" &
                     "<File Name=""1/always.txt"" Overwrite=""0"" /><File Name=""1/never.txt"" Overwrite=""1"" />")
@@ -31,10 +25,10 @@ Public Class UpdateTests
             run.Deliver("SampleApp/1.1.0/1/never.txt", "never 2")
             run.Deliver("SampleApp/1.1.0/2/newer.txt", "newer 2", "2026/01/01 00:00:00")
             run.Deliver("SampleApp/1.1.0/2/older.txt", "older 2", "2020/01/01 00:00:00")
-            WriteFile(Path.Combine(local, "always.txt"), "always 1", "2025/06/01 00:00:00")
-            WriteFile(Path.Combine(local, "never.txt"), "never 1", "2025/06/01 00:00:00")
-            WriteFile(Path.Combine(install, "newer.txt"), "newer 1", "2025/06/01 00:00:00")
-            WriteFile(Path.Combine(install, "older.txt"), "older 1", "2025/06/01 00:00:00")
+            AppUdRun.WriteFile(Path.Combine(local, "always.txt"), "always 1", "2025/06/01 00:00:00")
+            AppUdRun.WriteFile(Path.Combine(local, "never.txt"), "never 1", "2025/06/01 00:00:00")
+            AppUdRun.WriteFile(Path.Combine(install, "newer.txt"), "newer 1", "2025/06/01 00:00:00")
+            AppUdRun.WriteFile(Path.Combine(install, "older.txt"), "older 1", "2025/06/01 00:00:00")
             run.StartService()
 
             run.Start()
@@ -73,7 +67,7 @@ Public Class UpdateTests
             Assert.Contains("最新バージョンなので更新する必要はありません", run.Log())
             Assert.DoesNotContain("getUpdateXmlData", run.Requests())
             Assert.DoesNotContain("getFileData", run.Requests())
-            Assert.False(Directory.Exists(Path.Combine(run.HomeDir, ".local", "share", "SampleApp")))
+            Assert.False(Directory.Exists(run.SampleAppDir))
         End Using
     End Sub
 
@@ -90,7 +84,7 @@ Public Class UpdateTests
             run.Click(run.WaitWindow("終了する"))
             run.WaitExit()
 
-            Assert.Equal(content, File.ReadAllBytes(Path.Combine(run.HomeDir, ".local", "share", "SampleApp", "big.bin")))
+            Assert.Equal(content, File.ReadAllBytes(Path.Combine(run.SampleAppDir, "big.bin")))
             Assert.Equal(3, run.Requests().Split("getFileDataFromTagBase64Split").Length - 1)
         End Using
     End Sub

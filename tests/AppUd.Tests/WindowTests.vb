@@ -22,7 +22,7 @@ Public Class WindowTests
             run.WaitExit()
 
             Assert.Contains("キャンセルボタンが押された為処理を中断しました", run.Log())
-            Assert.False(Directory.Exists(Path.Combine(run.HomeDir, ".local", "share", "SampleApp")))
+            Assert.False(Directory.Exists(run.SampleAppDir))
             Assert.Equal("1.0.0", run.Ini("//UpdateSetting/AppVersion"))
         End Using
     End Sub
