@@ -12,9 +12,10 @@ Module AppUdRestart
         Do While Running(parent)
             Thread.Sleep(100)
         Loop
-        Dim exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "AppUd.exe")
+        Dim dir = AppDomain.CurrentDomain.BaseDirectory
+        Dim exe = Path.Combine(dir, "AppUd.exe")
         File.Delete(exe)
-        File.Move(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "AppUd.bin"), exe)
+        File.Move(Path.Combine(dir, "AppUd.bin"), exe)
         Process.Start(exe)
     End Sub
 
