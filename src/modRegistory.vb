@@ -6,9 +6,10 @@ Module modRegistory
     Public Function setRegistoryStr(ByVal vKey As String, ByVal vValue As String) As Boolean
         Dim rs As Boolean = True
         Try
-            ' vKey must start with a root hive name; the value is always stored under the name
-            ' "string".
-            Registry.SetValue(vKey, "string", vValue)
+            ' vKey must start with a root hive name; its last segment is the value name, as
+            ' getRegistoryStr reads it.
+            Dim i As Integer = InStrRev(vKey, "\")
+            Registry.SetValue(Left(vKey, i - 1), Mid(vKey, i + 1), vValue)
         Catch ex As Exception
             rs = False
         End Try
