@@ -113,7 +113,8 @@ Module modEncryption
 
         Using fs As New FileStream(outFileName, FileMode.Create, FileAccess.Write)
             ' FileStream open
-            fs.Write(EncryptString(inFileName, password), 0, EncryptString(inFileName, password).Length)
+            Dim encryptByte() As Byte = EncryptString(File.ReadAllText(inFileName), password)
+            fs.Write(encryptByte, 0, encryptByte.Length)
         End Using
         ' FileStream close
         Return True
