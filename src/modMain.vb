@@ -577,6 +577,7 @@ Process_End:
                 AddLogText("保存しました:" & System.IO.Path.GetFileName(arryFile(iLoopCount).vTmpDownloadPath))
             Else
                 AddLogText("ダウンロードに失敗しました:" & arryFile(iLoopCount).vFilename)
+                returnFlg = False
             End If
         Next iLoopCount
 
@@ -637,7 +638,7 @@ Process_End:
             frmUpdater.txtFilename.Text = "[" & frmUpdater.pgFile.Value & "/" & frmUpdater.pgFile.Maximum & "]" & arryFile(iLoopCount).vFilename
             frmUpdater.txtFilename.Update()
             If getDstType4DstNo(arrayDst, arryFile(iLoopCount).vDstNo) = "2" Then
-                If UCase(getDstLocalPath4DstNo(arrayDst, arryFile(iLoopCount).vDstNo)) = UCase(arryFile(iLoopCount).vFilename) Then
+                If UCase(getDstLocalPath4DstNo(arrayDst, arryFile(iLoopCount).vDstNo)) = UCase(arryFile(iLoopCount).vFilename) And arryFile(iLoopCount).vTmpDownloadOk = True Then
                     ' 同一ファイルである場合は実行するだけ・・・
                     AddLogText("プログラムの実行:" & arryFile(iLoopCount).vFilename)
                     frmUpdater.btnCancel.Enabled = False
@@ -664,6 +665,7 @@ Process_End:
                     Catch ex As Exception
                         AddLogText("オリジナルファイルのバックアップに失敗しました(" & ex.Message & "):" & arryFile(iLoopCount).vTmpDownloadPath & " => " & arryFile(iLoopCount).vCopyFilePath)
                         arryFile(iLoopCount).vUpdateOk = False
+                        returnFlg = False
                     End Try
                 End If
             End If
@@ -736,8 +738,11 @@ Process_End:
         ' 設定ファイルからデータを取得する
         ''iniファイルを読み込む
         xDoc.Load(gIniFilePath)
-        xDoc.SelectSingleNode("//UpdateSetting/AppVersion").InnerText = newVersion
-        xDoc.SelectSingleNode("//UpdateSetting/AppLastUpdate").InnerText = newLastUpdate
+        ' 失敗したファイルがあれば、次回もう一度更新するようにバージョンを残す
+        If returnFlg = True Then
+            xDoc.SelectSingleNode("//UpdateSetting/AppVersion").InnerText = newVersion
+            xDoc.SelectSingleNode("//UpdateSetting/AppLastUpdate").InnerText = newLastUpdate
+        End If
         xDoc.SelectSingleNode("//UpdateSetting/AppLastUpdateChk").InnerText = Format(Now(), "yyyy/MM/dd HH:mm:ss")
         xDoc.Save(gIniFilePath)
         AddLogText("アップデート終了")
@@ -905,6 +910,7 @@ Cancel_Exit:
             Dim AppDstDataDiff As String = chgHtmlEnc(getUpdateXmlData2(gAppTag, TgtVersion))
             If AppDstDataDiff = "" Or Mid(AppDstDataDiff, 1, Len("ERROR:")) = "ERROR:" Then
                 AddLogText("指定保存先情報が無いのでスキップします")
+                returnFlg = False
                 Continue For
             End If
             System.Windows.Forms.Application.DoEvents()
@@ -1165,6 +1171,7 @@ Cancel_Exit:
                     AddLogText("保存しました:" & System.IO.Path.GetFileName(arryFileListDiff(iLoopCount).vTmpDownloadPath))
                 Else
                     AddLogText("ダウンロードに失敗しました:" & arryFileListDiff(iLoopCount).vFilename)
+                    returnFlg = False
                 End If
             Next iLoopCount
 
@@ -1225,7 +1232,7 @@ Cancel_Exit:
                 frmUpdater.txtFilename.Text = "[" & frmUpdater.pgFile.Value & "/" & frmUpdater.pgFile.Maximum & "]" & arryFileListDiff(iLoopCount).vFilename
                 frmUpdater.txtFilename.Update()
                 If getDstType4DstNo(arrayDstListDiff, arryFileListDiff(iLoopCount).vDstNo) = "2" Then
-                    If UCase(getDstLocalPath4DstNo(arrayDstListDiff, arryFileListDiff(iLoopCount).vDstNo)) = UCase(arryFileListDiff(iLoopCount).vFilename) Then
+                    If UCase(getDstLocalPath4DstNo(arrayDstListDiff, arryFileListDiff(iLoopCount).vDstNo)) = UCase(arryFileListDiff(iLoopCount).vFilename) And arryFileListDiff(iLoopCount).vTmpDownloadOk = True Then
                         ' 同一ファイルである場合は実行するだけ・・・
                         AddLogText("プログラムの実行:" & arryFileListDiff(iLoopCount).vFilename)
                         frmUpdater.btnCancel.Enabled = False
@@ -1252,6 +1259,7 @@ Cancel_Exit:
                         Catch ex As Exception
                             AddLogText("オリジナルファイルのバックアップに失敗しました(" & ex.Message & "):" & arryFileListDiff(iLoopCount).vTmpDownloadPath & " => " & arryFileListDiff(iLoopCount).vCopyFilePath)
                             arryFileListDiff(iLoopCount).vUpdateOk = False
+                            returnFlg = False
                         End Try
                     End If
                 End If
@@ -1326,8 +1334,11 @@ Cancel_Exit:
         ' 設定ファイルからデータを取得する
         ''iniファイルを読み込む
         xDoc.Load(gIniFilePath)
-        xDoc.SelectSingleNode("//UpdateSetting/AppVersion").InnerText = newVersion
-        xDoc.SelectSingleNode("//UpdateSetting/AppLastUpdate").InnerText = newLastUpdate
+        ' 失敗したファイルがあれば、次回もう一度更新するようにバージョンを残す
+        If returnFlg = True Then
+            xDoc.SelectSingleNode("//UpdateSetting/AppVersion").InnerText = newVersion
+            xDoc.SelectSingleNode("//UpdateSetting/AppLastUpdate").InnerText = newLastUpdate
+        End If
         xDoc.SelectSingleNode("//UpdateSetting/AppLastUpdateChk").InnerText = Format(Now(), "yyyy/MM/dd HH:mm:ss")
         xDoc.Save(gIniFilePath)
         AddLogText("アップデート終了")

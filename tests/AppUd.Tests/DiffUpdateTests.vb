@@ -26,6 +26,22 @@ Public Class DiffUpdateTests
             Assert.False(File.Exists(Path.Combine(local, "c.txt")))
             Assert.Contains("指定保存先情報が無いのでスキップします", run.Log())
             Assert.DoesNotContain("vAppVersion=1.0.0", run.Requests())
+            Assert.Equal("1.0.0", run.Ini("//UpdateSetting/AppVersion"))
+
+            ' 1.2.0 is tried again once it is there; an empty file, whose download fails, keeps the version again
+            UpdateTests.Release(run, "1.2.0", "Overwrite=""0""")
+            run.Deliver("SampleApp/1.2.0/1/empty.txt", "")
+            run.Start()
+            run.Click(run.WaitWindow("終了する"))
+            run.WaitExit()
+            Assert.Equal("1.2.0", File.ReadAllText(Path.Combine(local, "c.txt")))
+            Assert.Equal("1.0.0", run.Ini("//UpdateSetting/AppVersion"))
+
+            File.Delete(Path.Combine(run.DataDir, "SampleApp", "1.2.0", "1", "empty.txt"))
+            run.Start()
+            run.Click(run.WaitWindow("終了する"))
+            run.WaitExit()
+            Assert.Equal("1.3.0", File.ReadAllText(Path.Combine(local, "a.txt")))
             Assert.Equal("1.3.0", run.Ini("//UpdateSetting/AppVersion"))
         End Using
     End Sub

@@ -53,6 +53,34 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
+    Public Sub FailedDownloadOrCopyLeavesTheVersionToBeTriedAgain()
+        Using run As New AppUdRun()
+            ' The service's empty answer for an empty file reads as an error: setup.exe fails to download.
+            Release(run, "1.1.0", "", "<Dst No=""2"" PathType=""2"" Path=""setup.exe"" />")
+            run.Deliver("SampleApp/1.1.0/1/new.txt", "new")
+            run.Deliver("SampleApp/1.1.0/2/setup.exe", "")
+            run.StartService()
+
+            run.Start()
+            run.Click(run.WaitWindow("終了する"))
+            run.WaitExit()
+            Assert.Contains("ダウンロードに失敗しました:setup.exe", run.Log())
+            Assert.Equal("new", File.ReadAllText(Path.Combine(run.SampleAppDir, "new.txt")))
+            Assert.Equal("1.0.0", run.Ini("//UpdateSetting/AppVersion"))
+
+            ' A file stands where the folder of more.txt goes: its copy fails.
+            Release(run, "1.1.0")
+            run.Deliver("SampleApp/1.1.0/1/docs/more.txt", "more")
+            File.WriteAllText(Path.Combine(run.SampleAppDir, "docs"), "")
+            run.Start()
+            run.Click(run.WaitWindow("終了する"))
+            run.WaitExit()
+            Assert.Contains("オリジナルファイルのバックアップに失敗しました", run.Log())
+            Assert.Equal("1.0.0", run.Ini("//UpdateSetting/AppVersion"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SameVersionAndDateNeedNoUpdate()
         Using run As New AppUdRun()
             run.SetIni("//UpdateSetting/AppVersion", "1.1.0")
