@@ -160,6 +160,13 @@ Public Class AppUdRun
         Proc.BeginErrorReadLine()
     End Sub
 
+    ''' <summary>Starts AppUd, ends its countdown with 終了する once it shows, and waits for AppUd to end.</summary>
+    Public Sub StartAndEndTheCountdown(ParamArray args As String())
+        Start(args)
+        Click(WaitWindow("終了する"))
+        WaitExit()
+    End Sub
+
     Public Shared Function Tool(file As String, ParamArray args As String()) As String
         Dim psi As New ProcessStartInfo(file) With {.RedirectStandardOutput = True, .RedirectStandardError = True}
         For Each a In args

@@ -54,9 +54,7 @@ Public Class ConditionAndFallbackTests
             run.Deliver("SampleApp/1.1.0/1/new.txt", "new")
             run.StartService()
 
-            run.Start()
-            run.Click(run.WaitWindow("終了する"))
-            run.WaitExit()
+            run.StartAndEndTheCountdown()
 
             Assert.Equal("new", File.ReadAllText(Path.Combine(run.SampleAppDir, "new.txt")))
             Dim log = run.Log()

@@ -16,9 +16,7 @@ Public Class DiffUpdateTests
             run.Deliver("SampleApp/1.2.0/1/c.txt", "1.2.0")
             run.StartService()
 
-            run.Start()
-            run.Click(run.WaitWindow("終了する"))
-            run.WaitExit()
+            run.StartAndEndTheCountdown()
 
             Dim local = run.SampleAppDir
             Assert.Equal("1.3.0", File.ReadAllText(Path.Combine(local, "a.txt")))
@@ -31,16 +29,12 @@ Public Class DiffUpdateTests
             ' 1.2.0 is tried again once it is there; an empty file, whose download fails, keeps the version again
             UpdateTests.Release(run, "1.2.0", "Overwrite=""0""")
             run.Deliver("SampleApp/1.2.0/1/empty.txt", "")
-            run.Start()
-            run.Click(run.WaitWindow("終了する"))
-            run.WaitExit()
+            run.StartAndEndTheCountdown()
             Assert.Equal("1.2.0", File.ReadAllText(Path.Combine(local, "c.txt")))
             Assert.Equal("1.0.0", run.Ini("//UpdateSetting/AppVersion"))
 
             File.Delete(Path.Combine(run.DataDir, "SampleApp", "1.2.0", "1", "empty.txt"))
-            run.Start()
-            run.Click(run.WaitWindow("終了する"))
-            run.WaitExit()
+            run.StartAndEndTheCountdown()
             Assert.Equal("1.3.0", File.ReadAllText(Path.Combine(local, "a.txt")))
             Assert.Equal("1.3.0", run.Ini("//UpdateSetting/AppVersion"))
         End Using
@@ -53,9 +47,7 @@ Public Class DiffUpdateTests
             run.Deliver("SampleApp/1.1.0/2/setup.exe", File.ReadAllBytes(Path.Combine(AppUdRun.Built("tests/SetupProgram"), "SetupProgram.exe")))
             run.StartService()
 
-            run.Start()
-            run.Click(run.WaitWindow("終了する"))
-            run.WaitExit()
+            run.StartAndEndTheCountdown()
 
             Dim ran = Path.Combine(run.HomeDir, "setup-ran.txt")
             Assert.True(File.Exists(ran), run.Log())

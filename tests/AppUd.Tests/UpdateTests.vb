@@ -61,9 +61,7 @@ Public Class UpdateTests
             run.Deliver("SampleApp/1.1.0/2/setup.exe", "")
             run.StartService()
 
-            run.Start()
-            run.Click(run.WaitWindow("終了する"))
-            run.WaitExit()
+            run.StartAndEndTheCountdown()
             Assert.Contains("ダウンロードに失敗しました:setup.exe", run.Log())
             Assert.Equal("new", File.ReadAllText(Path.Combine(run.SampleAppDir, "new.txt")))
             Assert.Equal("1.0.0", run.Ini("//UpdateSetting/AppVersion"))
@@ -72,9 +70,7 @@ Public Class UpdateTests
             Release(run, "1.1.0")
             run.Deliver("SampleApp/1.1.0/1/docs/more.txt", "more")
             File.WriteAllText(Path.Combine(run.SampleAppDir, "docs"), "")
-            run.Start()
-            run.Click(run.WaitWindow("終了する"))
-            run.WaitExit()
+            run.StartAndEndTheCountdown()
             Assert.Contains("オリジナルファイルのバックアップに失敗しました", run.Log())
             Assert.Equal("1.0.0", run.Ini("//UpdateSetting/AppVersion"))
         End Using
@@ -108,9 +104,7 @@ Public Class UpdateTests
             run.Deliver("SampleApp/1.1.0/1/big.bin", content)
             run.StartService()
 
-            run.Start()
-            run.Click(run.WaitWindow("終了する"))
-            run.WaitExit()
+            run.StartAndEndTheCountdown()
 
             Assert.Equal(content, File.ReadAllBytes(Path.Combine(run.SampleAppDir, "big.bin")))
             Assert.Equal(3, run.Requests().Split("getFileDataFromTagBase64Split").Length - 1)
@@ -127,9 +121,7 @@ Public Class UpdateTests
             run.Deliver("SampleApp/1.1.0/1/new.txt", "new")
             run.StartService()
 
-            run.Start("a b", "c")
-            run.Click(run.WaitWindow("終了する"))
-            run.WaitExit()
+            run.StartAndEndTheCountdown("a b", "c")
             run.Start("a b", "c")
             run.WaitExit()
 
