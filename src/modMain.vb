@@ -1334,7 +1334,7 @@ Cancel_Exit:
         ' 設定ファイルからデータを取得する
         ''iniファイルを読み込む
         xDoc.Load(gIniFilePath)
-        ' 失敗したファイルがあれば、次回もう一度更新するようにバージョンを残す
+        ' 失敗したファイルや飛ばした版があれば、次回もう一度更新するようにバージョンを残す
         If returnFlg = True Then
             xDoc.SelectSingleNode("//UpdateSetting/AppVersion").InnerText = newVersion
             xDoc.SelectSingleNode("//UpdateSetting/AppLastUpdate").InnerText = newLastUpdate
