@@ -7,28 +7,14 @@ Module modInifile
 
     Public Function GetIniFileData(ByRef fnam As String, ByRef key As String, ByRef nam As String) As String
 
-        Dim J As String, I As String, H As String, G As String
-
-        Dim F As Integer
-
         ' return the value of the key in the ini file
 
-        Dim strRet As String, lngCh As Integer, lngLength As Integer
+        Dim strRet As String, lngCh As Integer
 
         ' The buffer of 1024 nulls caps the value length; longer values come back cut off.
         strRet = New String(vbNullChar, 1024)
 
-        lngLength = Len(strRet)
-
-        I = key
-
-        J = nam
-
-        H = fnam
-
-        G = ""
-
-        F = GetPrivateProfileString(I, J, G, strRet, lngLength, H)
+        GetPrivateProfileString(key, nam, "", strRet, Len(strRet), fnam)
 
         ' The first null ends the value; a null at position 1 means the setting is missing or
         ' empty, since the default passed is "".
