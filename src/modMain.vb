@@ -37,15 +37,15 @@ Module modMain
         If File.Exists(strEncPath) = True Then
             strEncData = DecryptFileStringUTF8(strEncPath, "ENCRYPTION_PASSWORD_PLACEHOLDER")
 
-            Dim commandLineArgs() As String = Split(strEncData, vbCrLf)
-            For Each arg As String In commandLineArgs
-                Dim commandArray() As String = Split(arg, "=")
-                If commandArray(0) = "ServerURL" Then
-                    gServerUrl = commandArray(1)
-                ElseIf commandArray(0) = "Domain" Then
-                    gDomain = commandArray(1)
-                ElseIf commandArray(0) = "RootPath" Then
-                    gRootPath = commandArray(1)
+            Dim encDataLines() As String = Split(strEncData, vbCrLf)
+            For Each encDataLine As String In encDataLines
+                Dim nameValue() As String = Split(encDataLine, "=")
+                If nameValue(0) = "ServerURL" Then
+                    gServerUrl = nameValue(1)
+                ElseIf nameValue(0) = "Domain" Then
+                    gDomain = nameValue(1)
+                ElseIf nameValue(0) = "RootPath" Then
+                    gRootPath = nameValue(1)
                 End If
             Next
         End If
@@ -436,24 +436,24 @@ Process_End:
         frmUpdater.txtFunction.Text = "一時フォルダ取得"
         frmUpdater.pgProcess.Value += 1
         Dim strUserProfilePath As String = System.Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
-        Dim strTempUpdatedaretaPath As String = Path.Combine(strUserProfilePath, "AppUdData")
+        Dim strTempUpdateDataPath As String = Path.Combine(strUserProfilePath, "AppUdData")
         Dim strTempUpdateDownloadPath As String
         Dim strTempUpdateBackupPath As String
         Dim strTempUpdateTempPath As String
-        If Directory.Exists(strTempUpdatedaretaPath) = False Then
-            Directory.CreateDirectory(strTempUpdatedaretaPath)
+        If Directory.Exists(strTempUpdateDataPath) = False Then
+            Directory.CreateDirectory(strTempUpdateDataPath)
         End If
-        strTempUpdateDownloadPath = Path.Combine(strTempUpdatedaretaPath, "DownloadData")
+        strTempUpdateDownloadPath = Path.Combine(strTempUpdateDataPath, "DownloadData")
         If Directory.Exists(strTempUpdateDownloadPath) = True Then
             Directory.Delete(strTempUpdateDownloadPath, True)
         End If
         Directory.CreateDirectory(strTempUpdateDownloadPath)
-        strTempUpdateBackupPath = Path.Combine(strTempUpdatedaretaPath, "BackupData")
+        strTempUpdateBackupPath = Path.Combine(strTempUpdateDataPath, "BackupData")
         If Directory.Exists(strTempUpdateBackupPath) = True Then
             Directory.Delete(strTempUpdateBackupPath, True)
         End If
         Directory.CreateDirectory(strTempUpdateBackupPath)
-        strTempUpdateTempPath = Path.Combine(strTempUpdatedaretaPath, "DownloadTemp")
+        strTempUpdateTempPath = Path.Combine(strTempUpdateDataPath, "DownloadTemp")
         If Directory.Exists(strTempUpdateTempPath) = True Then
             Directory.Delete(strTempUpdateTempPath, True)
         End If
@@ -468,7 +468,7 @@ Process_End:
         frmUpdater.txtFunction.Text = "更新ファイルチェック"
         frmUpdater.txtFunction.Update()
         frmUpdater.pgProcess.Value += 1
-        Dim AppRstVersion As String = ""
+        Dim localLastWriteTime As String = ""
         frmUpdater.pgFile.Value = 0
         For iLoopCount = 0 To UBound(arryFile)
             System.Windows.Forms.Application.DoEvents()
@@ -506,10 +506,10 @@ Process_End:
                         Else
                             ' ファイルと比較し新しいものであれば上書きする
                             Dim fi As New System.IO.FileInfo(arryFile(iLoopCount).vCopyFilePath)
-                            AppRstVersion = Format(fi.LastWriteTime, "yyyy/MM/dd HH:mm:ss")
-                            If chkReleaseDate(arryFile(iLoopCount).vLastWriteTime, AppRstVersion) > 0 Then
+                            localLastWriteTime = Format(fi.LastWriteTime, "yyyy/MM/dd HH:mm:ss")
+                            If chkReleaseDate(arryFile(iLoopCount).vLastWriteTime, localLastWriteTime) > 0 Then
                                 arryFile(iLoopCount).vLocalCheck = 1
-                            ElseIf chkReleaseDate(arryFile(iLoopCount).vCreationTime, AppRstVersion) > 0 Then
+                            ElseIf chkReleaseDate(arryFile(iLoopCount).vCreationTime, localLastWriteTime) > 0 Then
                                 ' タイムスタンプの更新処理があるので作成日時もチェックする必要があるため以下の条件式は改訂
                             Else
                                 arryFile(iLoopCount).vLocalCheck = 0
@@ -1030,24 +1030,24 @@ Cancel_Exit:
             frmUpdater.txtFunction.Text = "一時フォルダ取得"
             frmUpdater.pgProcess.Value += 1
             Dim strUserProfilePath As String = System.Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
-            Dim strTempUpdatedaretaPath As String = Path.Combine(strUserProfilePath, "AppUdData")
+            Dim strTempUpdateDataPath As String = Path.Combine(strUserProfilePath, "AppUdData")
             Dim strTempUpdateDownloadPath As String
             Dim strTempUpdateBackupPath As String
             Dim strTempUpdateTempPath As String
-            If Directory.Exists(strTempUpdatedaretaPath) = False Then
-                Directory.CreateDirectory(strTempUpdatedaretaPath)
+            If Directory.Exists(strTempUpdateDataPath) = False Then
+                Directory.CreateDirectory(strTempUpdateDataPath)
             End If
-            strTempUpdateDownloadPath = Path.Combine(strTempUpdatedaretaPath, "DownloadData")
+            strTempUpdateDownloadPath = Path.Combine(strTempUpdateDataPath, "DownloadData")
             If Directory.Exists(strTempUpdateDownloadPath) = True Then
                 Directory.Delete(strTempUpdateDownloadPath, True)
             End If
             Directory.CreateDirectory(strTempUpdateDownloadPath)
-            strTempUpdateBackupPath = Path.Combine(strTempUpdatedaretaPath, "BackupData")
+            strTempUpdateBackupPath = Path.Combine(strTempUpdateDataPath, "BackupData")
             If Directory.Exists(strTempUpdateBackupPath) = True Then
                 Directory.Delete(strTempUpdateBackupPath, True)
             End If
             Directory.CreateDirectory(strTempUpdateBackupPath)
-            strTempUpdateTempPath = Path.Combine(strTempUpdatedaretaPath, "DownloadTemp")
+            strTempUpdateTempPath = Path.Combine(strTempUpdateDataPath, "DownloadTemp")
             If Directory.Exists(strTempUpdateTempPath) = True Then
                 Directory.Delete(strTempUpdateTempPath, True)
             End If
@@ -1062,7 +1062,7 @@ Cancel_Exit:
             frmUpdater.txtFunction.Text = "更新ファイルチェック"
             frmUpdater.txtFunction.Update()
             frmUpdater.pgProcess.Value += 1
-            Dim AppRstVersion As String = ""
+            Dim localLastWriteTime As String = ""
             frmUpdater.pgFile.Value = 0
             For iLoopCount = 0 To UBound(arryFileListDiff)
                 System.Windows.Forms.Application.DoEvents()
@@ -1100,10 +1100,10 @@ Cancel_Exit:
                             Else
                                 ' ファイルと比較し新しいものであれば上書きする
                                 Dim fi As New System.IO.FileInfo(arryFileListDiff(iLoopCount).vCopyFilePath)
-                                AppRstVersion = Format(fi.LastWriteTime, "yyyy/MM/dd HH:mm:ss")
-                                If chkReleaseDate(arryFileListDiff(iLoopCount).vLastWriteTime, AppRstVersion) > 0 Then
+                                localLastWriteTime = Format(fi.LastWriteTime, "yyyy/MM/dd HH:mm:ss")
+                                If chkReleaseDate(arryFileListDiff(iLoopCount).vLastWriteTime, localLastWriteTime) > 0 Then
                                     arryFileListDiff(iLoopCount).vLocalCheck = 1
-                                ElseIf chkReleaseDate(arryFileListDiff(iLoopCount).vCreationTime, AppRstVersion) > 0 Then
+                                ElseIf chkReleaseDate(arryFileListDiff(iLoopCount).vCreationTime, localLastWriteTime) > 0 Then
                                     ' タイムスタンプの更新処理があるので作成日時もチェックする必要があるため以下の条件式は改訂
                                 Else
                                     arryFileListDiff(iLoopCount).vLocalCheck = 0
@@ -1718,9 +1718,9 @@ Cancel_Exit:
             strTempString = Replace(strTempString, "-", "+")
             strTempString = Replace(strTempString, "_", "/")
             Dim byteConv() As Byte = Convert.FromBase64String(strTempString)
-            Dim SFotFileStream As New FileStream(vTmpPath, FileMode.Create, FileAccess.Write)
-            SFotFileStream.Write(byteConv, 0, byteConv.Length)
-            SFotFileStream.Close()
+            Dim tempFileStream As New FileStream(vTmpPath, FileMode.Create, FileAccess.Write)
+            tempFileStream.Write(byteConv, 0, byteConv.Length)
+            tempFileStream.Close()
             WebFileDownload = True
         End If
 
@@ -1753,9 +1753,9 @@ Cancel_Exit:
             strTempString = Replace(strTempString, "-", "+")
             strTempString = Replace(strTempString, "_", "/")
             Dim byteConv() As Byte = Convert.FromBase64String(strTempString)
-            Dim SFotFileStream As New FileStream(vTmpPath, FileMode.Create, FileAccess.Write)
-            SFotFileStream.Write(byteConv, 0, byteConv.Length)
-            SFotFileStream.Close()
+            Dim tempFileStream As New FileStream(vTmpPath, FileMode.Create, FileAccess.Write)
+            tempFileStream.Write(byteConv, 0, byteConv.Length)
+            tempFileStream.Close()
             WebFileDownloadDiffMode = True
         End If
 
@@ -1787,9 +1787,9 @@ Cancel_Exit:
             strTempString = Replace(strTempString, "-", "+")
             strTempString = Replace(strTempString, "_", "/")
             Dim byteConv() As Byte = Convert.FromBase64String(strTempString)
-            Dim SFotFileStream As New FileStream(vTmpPath, FileMode.Create, FileAccess.Write)
-            SFotFileStream.Write(byteConv, 0, byteConv.Length)
-            SFotFileStream.Close()
+            Dim tempFileStream As New FileStream(vTmpPath, FileMode.Create, FileAccess.Write)
+            tempFileStream.Write(byteConv, 0, byteConv.Length)
+            tempFileStream.Close()
             WebFileDownloadAppUd = True
         End If
 
@@ -1841,9 +1841,9 @@ Cancel_Exit:
                 strTempString = Replace(strTempString, "-", "+")
                 strTempString = Replace(strTempString, "_", "/")
                 Dim byteConv() As Byte = Convert.FromBase64String(strTempString)
-                Dim SFotFileStream As New FileStream(vTmpPath, FileMode.Append, FileAccess.Write)
-                SFotFileStream.Write(byteConv, 0, byteConv.Length)
-                SFotFileStream.Close()
+                Dim tempFileStream As New FileStream(vTmpPath, FileMode.Append, FileAccess.Write)
+                tempFileStream.Write(byteConv, 0, byteConv.Length)
+                tempFileStream.Close()
             End If
         Next
         WebFileDownloadSept = True
@@ -1862,7 +1862,7 @@ Download_End:
     Private Function UpdateMyApp() As Boolean
         Dim TGTbinDate As String = getUpdateClientBinData(gAppTag)
         Dim chkBinVer As Boolean = False
-        Dim strTempDate As String
+        Dim strTempFilename As String
         Dim strTempPath1 As String
         Dim strTempPath2 As String
         Dim chkMyUpdate As Boolean
@@ -1892,13 +1892,13 @@ Download_End:
             Exit Function
         End If
 
-        strTempDate = "ClientBin\AppUd.bin"
+        strTempFilename = "ClientBin\AppUd.bin"
         strTempPath1 = Path.Combine(Windows.Forms.Application.StartupPath, "AppUd.bin")
 
         If File.Exists(strTempPath1) Then
             File.Delete(Path.Combine(Windows.Forms.Application.StartupPath, "AppUd.bin"))
         End If
-        chkMyUpdate = WebFileDownloadAppUd(gAppTag, "", strTempDate, strTempPath1)
+        chkMyUpdate = WebFileDownloadAppUd(gAppTag, "", strTempFilename, strTempPath1)
 
         If chkMyUpdate = False Then
             UpdateMyApp = False
