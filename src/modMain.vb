@@ -5,7 +5,7 @@ Imports Microsoft.VisualBasic.FileIO.FileSystem
 Imports Microsoft.VisualBasic.FileIO
 Imports System.Runtime.InteropServices
 Imports System.Text
-Imports System.xml
+Imports System.Xml
 Imports System.Threading
 
 Module modMain
@@ -420,7 +420,7 @@ Process_End:
                 arryFile(UBound(arryFile)).vSize = xmlReadNode.Attributes("Size").InnerText
                 arryFile(UBound(arryFile)).vVersion = xmlReadNode.Attributes("Version").InnerText
                 arryFile(UBound(arryFile)).vDstNo = xmlReadNode.Attributes("DstNo").InnerText
-                arryFile(UBound(arryFile)).vLocalCheck = 0 - 1
+                arryFile(UBound(arryFile)).vLocalCheck = -1
                 arryFile(UBound(arryFile)).vCopyFilePath = ""
                 arryFile(UBound(arryFile)).vTmpBackupOk = False
                 arryFile(UBound(arryFile)).vTmpBackupPath = ""
@@ -1013,7 +1013,7 @@ Cancel_Exit:
                     arryFileListDiff(UBound(arryFileListDiff)).vSize = xmlReadNode.Attributes("Size").InnerText
                     arryFileListDiff(UBound(arryFileListDiff)).vVersion = xmlReadNode.Attributes("Version").InnerText
                     arryFileListDiff(UBound(arryFileListDiff)).vDstNo = xmlReadNode.Attributes("DstNo").InnerText
-                    arryFileListDiff(UBound(arryFileListDiff)).vLocalCheck = 0 - 1
+                    arryFileListDiff(UBound(arryFileListDiff)).vLocalCheck = -1
                     arryFileListDiff(UBound(arryFileListDiff)).vCopyFilePath = ""
                     arryFileListDiff(UBound(arryFileListDiff)).vTmpBackupOk = False
                     arryFileListDiff(UBound(arryFileListDiff)).vTmpBackupPath = ""
