@@ -395,7 +395,7 @@ Module modInetAccess
         Dim resStream As Stream
         Dim sr As StreamReader
         Dim postData As Byte()
-        Dim encShift_JIS As Encoding
+        Dim encUTF8 As Encoding
         Dim resData As String
         Dim RtnStr As String
 
@@ -452,12 +452,12 @@ Module modInetAccess
 
             '６）レスポンスデータ取得
             '----------------------------------------------------------------------------------------------------
-            encShift_JIS = System.Text.Encoding.GetEncoding("UTF-8")
+            encUTF8 = System.Text.Encoding.GetEncoding("UTF-8")
 
             AddLogText("008 - OK")
 
             resStream = myHttpWebRes.GetResponseStream()
-            sr = New StreamReader(resStream, encShift_JIS)
+            sr = New StreamReader(resStream, encUTF8)
 
             AddLogText("009 - OK")
 
@@ -633,13 +633,9 @@ Module modInetAccess
                 AddLogText("003 - OK")
 
                 Dim tmpPrm As String() = Split(vPrm, "&")
-                Dim LbX01 As Integer
-                Dim UbX01 As Integer
                 Dim ii As Integer
 
-                LbX01 = LBound(tmpPrm, 1)
-                UbX01 = UBound(tmpPrm, 1)
-                For ii = LbX01 To UbX01
+                For ii = LBound(tmpPrm, 1) To UBound(tmpPrm, 1)
                     Dim tmpPrm1 As String() = Split(tmpPrm(ii), "=")
                     postData.Add(tmpPrm1(0), tmpPrm1(1))
                 Next
