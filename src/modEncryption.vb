@@ -11,9 +11,8 @@ Module modEncryption
 
         Dim password_byte() As Byte
         If Encoding.UTF8.GetByteCount(password) <> 16 Then
-            Dim e As New ArgumentException( _
+            Throw New ArgumentException( _
                 "RijndaelEx.EncryptStringに渡されるキーの長さは16でなければなりません。")
-            Throw e
         Else
             password_byte = Encoding.UTF8.GetBytes(password)
         End If
